@@ -75,3 +75,19 @@ Partial Friend NotInheritable Class MySettings
         End Set
     End Property
 End Class
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.SolbeLia.CustomWorks.ActivityService.MySettings
+            Get
+                Return Global.SolbeLia.CustomWorks.ActivityService.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
