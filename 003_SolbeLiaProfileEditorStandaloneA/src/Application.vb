@@ -261,7 +261,7 @@ Partial Public Class Application
                                 ' thread. Builds from quick successive saves are not
                                 ' serialized against each other.
                                 AddHandler editor.ProfileSaved, Sub()
-                                                                    Threading.ThreadPool.QueueUserWorkItem(Sub()
+                                                                    System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                                                                                editor.BuildFeatures(targetPath)
                                                                                                            End Sub)
                                                                 End Sub
