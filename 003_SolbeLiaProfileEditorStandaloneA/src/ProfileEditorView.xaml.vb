@@ -20,7 +20,7 @@ Public Class ProfileEditorView
         Dim path As String = _mode.Path
         If String.IsNullOrEmpty(path) Then
             Dim dialog As New Microsoft.Win32.SaveFileDialog With {.Filter = "CustomWorks Profiles (*.cwpx)|*.cwpx"}
-            If dialog.ShowDialog(CType(_mode.Editor.MainUserInterface, Window)) <> True Then
+            If Not dialog.ShowDialog(CType(_mode.Editor.MainUserInterface, Window)).GetValueOrDefault() Then
                 Return
             End If
             path = dialog.FileName
