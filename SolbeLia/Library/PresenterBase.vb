@@ -4,17 +4,15 @@ Imports SolbeLia.Interfaces.Application
 Namespace Library
 
     ''' <summary>
-    ''' Base of presenters: change notification for the views' bindings, and the services that
-    ''' the presenter may use.
+    ''' Base of presenters: change notification for the views' bindings. The service container is
+    ''' part of every presenter's construction; no presenter here uses a service yet, so it is not
+    ''' kept.
     ''' </summary>
     Public MustInherit Class PresenterBase
         Implements IPresenter, INotifyPropertyChanged
 
         Protected Sub New(ByVal serviceContainer As IServiceContainer)
-            Me.ServiceContainer = serviceContainer
         End Sub
-
-        Protected ReadOnly Property ServiceContainer As IServiceContainer
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
