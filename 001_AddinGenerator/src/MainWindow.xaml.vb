@@ -113,7 +113,7 @@ Public Class MainWindow
 
             ofd.Filter = "CustomWorks Profiles (*.cwpx)|*.cwpx"
 
-            If (String.IsNullOrEmpty(TargetDirectoryTextBox.Text)) Then
+            If (Not String.IsNullOrEmpty(FilenameTextBox.Text)) Then
                 ofd.FileName = FilenameTextBox.Text
             End If
 
