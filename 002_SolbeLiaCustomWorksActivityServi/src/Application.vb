@@ -85,6 +85,7 @@ Class Application
         ' finish before the process exits.
         _cancellationToken.Cancel()
         _serviceThread.Join()
+        SystemTrayIcon.Dispose()
         Current.Shutdown()
     End Sub
 
@@ -96,10 +97,14 @@ Class Application
         Dim currentProcess As Process = System.Diagnostics.Process.GetCurrentProcess()
 
         For Each otherProcess As Process In Process.GetProcessesByName(currentProcess.ProcessName())
-            If otherProcess.Id <> currentProcess.Id And _
-              otherProcess.MainModule.FileName = currentProcess.MainModule.FileName Then
-                Return otherProcess
-            End If
+            Try
+                If otherProcess.Id <> currentProcess.Id And _
+                  otherProcess.MainModule.FileName = currentProcess.MainModule.FileName Then
+                    Return otherProcess
+                End If
+            Catch ex As System.ComponentModel.Win32Exception
+                ' The modules of another user's process can't be read: it is not this user's copy.
+            End Try
         Next
         Return Nothing
     End Function
