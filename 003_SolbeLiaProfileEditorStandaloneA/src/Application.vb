@@ -99,8 +99,8 @@ Partial Public Class Application
                     Dim command As String = e.Args.First
                     Dim profilePath As String = String.Empty
                     If e.Args.Count = 1 Then
-                        profilePath = e.Args.First
-                        If System.IO.File.Exists(profilePath) Then
+                        If System.IO.File.Exists(e.Args.First) Then
+                            profilePath = e.Args.First
                             command = "-EditProfile"
                         End If
                     ElseIf e.Args.Count > 1 Then
@@ -151,7 +151,7 @@ Partial Public Class Application
                                             ' Body paragraphs are cleared, so each new topic
                                             ' keeps only its title and heading.
                                             Dim bodyNodes As System.Xml.XmlNodeList = sectionDoc.SelectNodes("/topic/body/para")
-                                            For Each node As System.Xml.XmlElement In bodyNodes
+                                            For Each node As System.Xml.XmlElement In bodyNodes.Cast(Of System.Xml.XmlElement).ToList()
                                                 node.ParentNode.RemoveChild(node)
                                             Next
                                             sectionDoc.Save(sectionFilePath)
@@ -262,7 +262,11 @@ Partial Public Class Application
                                 ' serialized against each other.
                                 AddHandler editor.ProfileSaved, Sub()
                                                                     System.Threading.ThreadPool.QueueUserWorkItem(Sub()
-                                                                                                               editor.BuildFeatures(targetPath)
+                                                                                                               Try
+                                                                                                                   editor.BuildFeatures(targetPath)
+                                                                                                               Catch ex As Exception
+                                                                                                                   MessageBox.Show(ex.Message, "Failed to build features", MessageBoxButton.OK, MessageBoxImage.Error)
+                                                                                                               End Try
                                                                                                            End Sub)
                                                                 End Sub
                             Else
@@ -285,13 +289,17 @@ Partial Public Class Application
                             MessageBox.Show(builder.ToString, "Profile Editor Command Line Usage", MessageBoxButton.OK, MessageBoxImage.Information)
                             My.Application.Shutdown()
                             Return
+                        Case Else
+                            ' An unknown command, or a profile path followed by another
+                            ' argument, opens nothing.
+                            My.Application.Shutdown(-1)
+                            Return
                     End Select
 
                 End If
             End If
 
-            ' Reached after an interactive command, or when the command matched none of the
-            ' cases.
+            ' Reached with no argument, or after an interactive command.
             Me._mainUserinterface = Me._profileEditor.MainUserInterface
 
         Catch ex As Exception
@@ -319,9 +327,11 @@ Partial Public Class Application
         End If
 
         Me.OnClosing(EventArgs.Empty)
-        Me._profileEditor.TerminateApplication()
-        Me._profileEditor.TerminateServices()
-        Me.TerminateServices()
+        If Me._profileEditor IsNot Nothing Then
+            Me._profileEditor.TerminateApplication()
+            Me._profileEditor.TerminateServices()
+            Me.TerminateServices()
+        End If
 
         SolbeLia.ProfileEditor.UsageProxy.ProfileEditor.Application.Shutdown()
         SolbeLia.ProfileEditor.Application.TerminateUsageProxy()
