@@ -19,11 +19,6 @@ Namespace SolidWorks.EpdmAddin
         End Sub
 
         ''' <summary>
-        ''' Copies the profile and this library into targetDirectory, and compiles there a class
-        ''' named className that inherits AddinBase into className.dll. Compiler errors come back
-        ''' in the results; other failures, such as an unreadable profile, throw.
-        ''' </summary>
-        ''' <summary>
         ''' The entry that PDM's side calls with a document's path. Unless the add-in is disabled
         ''' on this workstation, it sends the activity (this add-in's profile, beside its dll, and
         ''' the document) to the activity service at 127.0.0.1 and returns the activity's id;
@@ -62,6 +57,11 @@ Namespace SolidWorks.EpdmAddin
             End Get
         End Property
 
+        ''' <summary>
+        ''' Copies the profile and this library into targetDirectory, and compiles there a class
+        ''' named className that inherits AddinBase into className.dll. Compiler errors come back
+        ''' in the results; other failures, such as an unreadable profile, throw.
+        ''' </summary>
         Public Shared Function GenerateAddIn(ByVal profilePath As String, ByVal targetDirectory As String, ByVal servicePort As Integer, ByVal guid As String, ByVal className As String) As CompilerResults
             Dim profileFileName As String = Path.GetFileName(profilePath)
             File.Copy(profilePath, Path.Combine(targetDirectory, profileFileName), True)
