@@ -1,7 +1,4 @@
 Imports SolbeLia.Interfaces.Application
-Imports SolbeLia.CustomWorks.ActivityService.Interfaces
-Imports SolbeLia.Library.Common
-Imports SolbeLia.Library.Common.Mvvm
 
 
 ''' <summary>

@@ -1,5 +1,4 @@
 Imports SolbeLia.Library
-Imports SolbeLia.Library.Common
 Imports SolbeLia.Interfaces.Application
 Imports SolbeLia.ProfileEditor
 Imports SolbeLia.Wpf
