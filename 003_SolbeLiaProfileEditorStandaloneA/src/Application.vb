@@ -344,8 +344,6 @@ Partial Public Class Application
 #Region "IApplicationHost"
 
     Private Sub InitializeServices() Implements Interfaces.Application.IApplicationHost.InitializeServices
-        Dim t As Type = GetType(IPresenter)
-
         Me._userInterfaceFactory = New UserInterfaceFactory
         Me._viewFactory = New ViewFactory(Me.GetType.Assembly)
         Me._viewFactory.Initialize("StandaloneApplication")
@@ -380,8 +378,7 @@ Partial Public Class Application
         ' delegated to Services.
         Dim objects() As Object = New Object() {Me, Me._modeFactory, Me._viewFactory, Me._userInterfaceFactory, Me._imageResource}
         For Each o As Object In objects
-            Dim u As Type = o.GetType
-            If GetType(T).IsAssignableFrom(u) Then
+            If GetType(T).IsAssignableFrom(o.GetType) Then
                 Return CType(o, T)
             End If
         Next

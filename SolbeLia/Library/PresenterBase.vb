@@ -9,7 +9,7 @@ Namespace Library
     ''' kept.
     ''' </summary>
     Public MustInherit Class PresenterBase
-        Implements IPresenter, INotifyPropertyChanged
+        Implements INotifyPropertyChanged
 
         Protected Sub New(ByVal serviceContainer As IServiceContainer)
         End Sub
