@@ -233,12 +233,12 @@ Class Application
         End Get
     End Property
 
-    Private Sub EnableDisableAddinAndWarnings(ByVal b As Boolean)
+    Private Sub EnableDisableAddinAndWarnings(ByVal disabled As Boolean)
         If Not ServiceSubkey Is Nothing Then
             ' Values are stored as invariant Boolean text, "True" or "False", which
             ' IsAddinDisabled parses back. Every toggle also clears ShowDisabledWarning.
             RegistryHelper.WriteRegistryValue(ServiceSubkey, "Disabled", _
-                                             b.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                                             disabled.ToString(System.Globalization.CultureInfo.InvariantCulture))
             RegistryHelper.WriteRegistryValue(ServiceSubkey, "ShowDisabledWarning", _
                                              False.ToString(System.Globalization.CultureInfo.InvariantCulture))
         End If

@@ -12,11 +12,11 @@ Public Class TaskPresenter
     Private _task As ActivityTask
     Private _messages As New Collections.ObjectModel.ObservableCollection(Of String)
 
-    Friend Sub New(ByVal serviceContainer As IServiceContainer, ByVal t As ActivityTask)
+    Friend Sub New(ByVal serviceContainer As IServiceContainer, ByVal task As ActivityTask)
         MyBase.New(serviceContainer)
-        _task = t
+        _task = task
         ' Messages starts with one entry recording the state at construction.
-        Messages.Add($"Task is {t.State.ToString}")
+        Messages.Add($"Task is {task.State.ToString}")
     End Sub
     Public ReadOnly Property Task As ActivityTask
         Get

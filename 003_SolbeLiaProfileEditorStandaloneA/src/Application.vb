@@ -17,7 +17,7 @@ Partial Public Class Application
     ''' WithEvents hooks Terminated when this field is assigned below. Closing the main user
     ''' interface then shuts the application down.
     ''' </summary>
-    Private WithEvents _mainUserinterface As IUserInterface
+    Private WithEvents _mainUserInterface As IUserInterface
     Private _state As IDisposable
     Private _userInterfaceFactory As UserInterfaceFactory
     Private _viewFactory As ViewFactory
@@ -39,7 +39,7 @@ Partial Public Class Application
 
     Public ReadOnly Property MainUserInterface() As Interfaces.Application.IUserInterface
         Get
-            Return Me._mainUserinterface
+            Return Me._mainUserInterface
         End Get
     End Property
 
@@ -128,9 +128,9 @@ Partial Public Class Application
                                 ' assembly gets a topic named after the lowercased type name.
                                 ' A topic file that already exists is left alone, so a rerun
                                 ' only adds topics for new sections.
-                                For Each baseType As Type In sectionAssembly.GetTypes
-                                    If baseType.IsSubclassOf(sectionBaseType) AndAlso Not baseType.IsAbstract Then
-                                        Dim helpFileName As String = String.Format("{0}.xml", baseType.Name.ToLowerInvariant)
+                                For Each sectionType As Type In sectionAssembly.GetTypes
+                                    If sectionType.IsSubclassOf(sectionBaseType) AndAlso Not sectionType.IsAbstract Then
+                                        Dim helpFileName As String = String.Format("{0}.xml", sectionType.Name.ToLowerInvariant)
                                         If directoryInfo.GetFiles(helpFileName).Length = 0 Then
                                             Dim sectionFilePath As String = String.Concat(directoryInfo.FullName, "\", helpFileName)
                                             templateFile.CopyTo(sectionFilePath)
@@ -144,9 +144,9 @@ Partial Public Class Application
                                             ' Every occurrence of "Section" is removed, not only
                                             ' a suffix. FooSection becomes "Foo", and
                                             ' SectionListSection becomes "List".
-                                            titleNode.InnerText = baseType.Name.Replace("Section", "")
+                                            titleNode.InnerText = sectionType.Name.Replace("Section", "")
                                             Dim headingNode As System.Xml.XmlNode = sectionDoc.SelectSingleNode("//text[@styleclass=""Heading1""]")
-                                            headingNode.InnerText = baseType.Name.Replace("Section", "")
+                                            headingNode.InnerText = sectionType.Name.Replace("Section", "")
                                             ' Body paragraphs are cleared, so each new topic
                                             ' keeps only its title and heading.
                                             Dim bodyNodes As System.Xml.XmlNodeList = sectionDoc.SelectNodes("/topic/body/para")
@@ -299,7 +299,7 @@ Partial Public Class Application
             End If
 
             ' Reached with no argument, or after an interactive command.
-            Me._mainUserinterface = Me._profileEditor.MainUserInterface
+            Me._mainUserInterface = Me._profileEditor.MainUserInterface
 
         Catch ex As Exception
             ' The exception is recorded before the blocking message box, so it is logged even
@@ -397,7 +397,7 @@ Partial Public Class Application
         Me.Shutdown()
     End Sub
 
-    Private Sub _mainWindow_Terminated(ByVal sender As Object, ByVal e As System.EventArgs) Handles _mainUserinterface.Terminated
+    Private Sub _mainUserInterface_Terminated(ByVal sender As Object, ByVal e As System.EventArgs) Handles _mainUserInterface.Terminated
         Me.Shutdown()
     End Sub
 
