@@ -224,10 +224,10 @@ Partial Public Class Application
                                     ' application shuts down.
                                     Me._profileEditor.EnqueueTask(Sub(ByVal token As System.Threading.CancellationToken)
                                                                       Me._profileEditor.ActivateProfileEditorMode(profilePath)
-                                                                  End Sub, "blabla", Nothing, Nothing, False)
+                                                                  End Sub, "ActivateProfileEditorMode", Nothing, Nothing, False)
                                     Me._profileEditor.EnqueueTask(Sub(ByVal token As System.Threading.CancellationToken)
                                                                       CType(Me.ProfileEditor.ActiveMode, ProfileEditorMode).BuildFeatures(targetPath)
-                                                                  End Sub, "blabla", Nothing, Nothing, False)
+                                                                  End Sub, "BuildFeatures", Nothing, Nothing, False)
                                     Me._profileEditor.RunPendingTasks()
                                     My.Application.Shutdown()
                                 Else
