@@ -10,18 +10,16 @@ Public Class RegistryHelperException
 
     Public Sub New(ByVal message As String)
         MyBase.New(message)
-        'Stub code - no need to add more logic here
     End Sub
 
     Public Sub New(ByVal message As String, ByVal innerException As Exception)
         MyBase.New(message, innerException)
-        'Stub code - no need to add more logic here
     End Sub
 
 End Class
 
 ''' <summary>
-''' A utiltiy class that provides methods to read and write registry values 
+''' A utility class that provides methods to read and write registry values 
 ''' to a common key under HKEY_CURRENT_USER.
 ''' </summary>
 ''' <remarks>
