@@ -100,7 +100,7 @@ Public Class MainWindow
             End If
 
             If fsd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                TargetDirectoryTextBox.Text() = fsd.SelectedPath
+                TargetDirectoryTextBox.Text = fsd.SelectedPath
             End If
 
         End Using

@@ -96,7 +96,7 @@ Class Application
     Private Shared Function PreviousInstance() As Process
         Dim currentProcess As Process = System.Diagnostics.Process.GetCurrentProcess()
 
-        For Each otherProcess As Process In Process.GetProcessesByName(currentProcess.ProcessName())
+        For Each otherProcess As Process In Process.GetProcessesByName(currentProcess.ProcessName)
             Try
                 If otherProcess.Id <> currentProcess.Id And _
                   otherProcess.MainModule.FileName = currentProcess.MainModule.FileName Then
