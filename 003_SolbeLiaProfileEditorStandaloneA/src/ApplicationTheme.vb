@@ -13,10 +13,10 @@ Public Class ApplicationTheme
         ThemeManager.BeginUpdate()
         Try
             Dim themeName As String = "Custom"
-            Dim themeDefinition As ActiproSoftware.Windows.Themes.Generation.OfficeColorfulThemeDefinition = New OfficeColorfulThemeDefinition(themeName)
+            Dim themeDefinition As New OfficeColorfulThemeDefinition(themeName)
             themeDefinition.BaseColorOrange = System.Windows.Media.Color.FromArgb(255, 255, 157, 42)
-            themeDefinition.PrimaryAccentColorFamilyName = ActiproSoftware.Windows.Themes.Generation.ColorFamilyName.Blue
-            themeDefinition.WindowColorFamilyName = ActiproSoftware.Windows.Themes.Generation.ColorFamilyName.Blue
+            themeDefinition.PrimaryAccentColorFamilyName = ColorFamilyName.Blue
+            themeDefinition.WindowColorFamilyName = ColorFamilyName.Blue
             ThemeManager.RegisterThemeDefinition(themeDefinition)
 
             'Enable controls like window frames to be customized in Windows XP, Vista, and Windows 7 
